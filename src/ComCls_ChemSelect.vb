@@ -472,10 +472,9 @@ Public Class ComCls_ChemSelect
             'Calculate Rb factor
             If bSingleRb = True Then
                 sngRbTable = Interp_R_frmRTable(g_sngRbSingleTable, g_sngDODorg(shtIndex))
-                sngRb_temp_factor = Exp(sngRbTable / 65536 * g_sngTemp(shtIndex))
+                sngRb_temp_factor = Exp(sngRbTable / 65536 * (g_sngTemp(shtIndex) - 250))
             Else
-                ' 250 selects the hi or lo Rb table and is subtracted in the exponent; the single
-                ' table uses the raw temperature.
+                ' 250 selects the hi or lo Rb table; both branches subtract it in the exponent.
                 If g_sngTemp(shtIndex) > 250 Then
                     sngRbTable = Interp_R_frmRTable(g_sngRbhTable, g_sngDODorg(shtIndex))
                 Else

@@ -106,4 +106,18 @@ Public Class ChemSelectTests
         Next
         Assert.Equal(0.0F, CSng(objChem.ReportQmax_ValidateRa(CByte(0), False)))
     End Sub
+
+    <Fact>
+    Public Sub ReportQmax_ValidateRa_SingleRbTableReferredToTheSameTemperature()
+        ' chem_b.csv holds R_a0_Single = R_a0 and R_b_Single = R_b_hi; the log is at 300.
+        Dim objChem As Object = LoadLogAndChem("chem_b.csv")
+        Dim sngTwoTables(), sngSingle() As Single
+        Assert.NotEqual(0.0F, CSng(objChem.ReportQmax_ValidateRa(CByte(0), False)))
+        sngTwoTables = ReadRaTable(objChem)
+        Assert.NotEqual(0.0F, CSng(objChem.ReportQmax_ValidateRa(CByte(0), True)))
+        sngSingle = ReadRaTable(objChem)
+        For i As Integer = 0 To 14
+            Assert.Equal(sngTwoTables(i), sngSingle(i), 3)
+        Next
+    End Sub
 End Class
