@@ -30,7 +30,8 @@ Public Class ComCls_ChemSelect
     Public g_sngQTotal As Single
     Public g_sngVorg(CONST_MaxNumCell - 1, 60) As Single
     ''' <summary>
-    ''' Sample buffers hold indexes 0 to 60 until Extract_VIT_Data trims them to the saved count.
+    ''' Sample buffers hold indexes 0 to 60; Extract_VIT_Data sets them back to that size for each
+    ''' log and then trims them to the saved count.
     ''' </summary>
     Public g_sngIorg(60) As Single
     Public g_sngQPass(60) As Single
@@ -281,6 +282,10 @@ Public Class ComCls_ChemSelect
         b_FindVocv1 = False
         shtIndex = 0
         shtNumDelete = 0
+        ReDim g_sngIorg(60)
+        ReDim g_sngVorg(CONST_MaxNumCell - 1, 60)
+        ReDim g_sngQPass(60)
+        ReDim g_sngTemp(60)
 
         For i = 0 To num_rows
 

@@ -43,6 +43,10 @@ Public Class ChemSelectTests
         Assert.Equal(4000.0, CDbl(objChem.g_sngQTotal), 2)
         Assert.Equal(0.0F, CSng(objChem.g_sngQPass(0)))
         Assert.Equal(3957.0F, CSng(objChem.g_sngVorg(3, 0)))
+        ' A later log with more samples than the one before it on the same object.
+        objChem.Read_CSVFile(Sample("log.csv"), CShort(20), 0.0F, 50.0F)
+        objChem.Read_CSVFile(Sample("log.csv"), CShort(50), 0.0F, 50.0F)
+        Assert.Equal(51, CInt(objChem.g_shtTotalPoint))
     End Sub
 
     <Fact>
