@@ -233,8 +233,9 @@ Public Class ComCls_ChemSelect
     Private Function Cal_Qmax(ByVal nCellx As Byte) As Single
         Dim DOD1, DOD2 As Single
 
-        DOD1 = Interp_DOD_frmOCVTable(g_sngVocv1(nCellx))
-        DOD2 = Interp_DOD_frmOCVTable(g_sngVocv2(nCellx))
+        ' Each rest voltage is read at the temperature of the sample nearest to it.
+        DOD1 = Interp_DOD_frmOCVTable(g_sngVocv1(nCellx), g_sngTemp(0))
+        DOD2 = Interp_DOD_frmOCVTable(g_sngVocv2(nCellx), g_sngTemp(g_shtTotalPoint - 1))
         g_sngDOD(nCellx, 0) = DOD1
         g_sngDOD(nCellx, 1) = DOD2
 
@@ -392,8 +393,8 @@ Public Class ComCls_ChemSelect
 
     End Sub
 
-    Private Function Cal_OCV(ByVal index As Short) As Single
-        Cal_OCV = g_sngOCVaTable(index) + g_sngOCVbTable(index) / 32768 * g_sngTemp(index)
+    Private Function Cal_OCV(ByVal index As Short, ByVal sngTemp As Single) As Single
+        Cal_OCV = g_sngOCVaTable(index) + g_sngOCVbTable(index) / 32768 * sngTemp
     End Function
 
     Private Sub Cal_DODorg(ByVal sngQmax As Single, ByVal nCellx As Byte)
@@ -613,7 +614,7 @@ Public Class ComCls_ChemSelect
 
     End Function
 
-    Private Function Interp_DOD_frmOCVTable(ByVal sngYx As Single) As Single
+    Private Function Interp_DOD_frmOCVTable(ByVal sngYx As Single, ByVal sngTemp As Single) As Single
         'This function is to calculate the DOD value by referring to OCV-DOD table
         '=========================================================================
         Dim shtIndex As Short
@@ -623,8 +624,8 @@ Public Class ComCls_ChemSelect
 
         intv = 100 / (CONST_OCVab_SZ - 1)
 
-        ocv1 = Cal_OCV(0)
-        ocv2 = Cal_OCV(CONST_OCVab_SZ - 1)
+        ocv1 = Cal_OCV(0, sngTemp)
+        ocv2 = Cal_OCV(CONST_OCVab_SZ - 1, sngTemp)
         ' OCV falls as DOD rises: a voltage at or above grid 0 gives 0 %, at or below the last
         ' grid gives 100 %.
         If sngYx >= ocv1 Then
@@ -636,8 +637,8 @@ Public Class ComCls_ChemSelect
         End If
 
         For shtIndex = 0 To CONST_OCVab_SZ - 1
-            ocv1 = Cal_OCV(shtIndex)
-            ocv2 = Cal_OCV(CShort(shtIndex + 1))
+            ocv1 = Cal_OCV(shtIndex, sngTemp)
+            ocv2 = Cal_OCV(CShort(shtIndex + 1), sngTemp)
 
             If sngYx = ocv1 Then
                 Interp_DOD_frmOCVTable = shtIndex * intv
@@ -755,7 +756,7 @@ Public Class ComCls_ChemSelect
             ' Scale s multiplies the modelled IR drop; removing it from the measured voltage
             ' estimates OCV, which is mapped back to DOD.
             sngDeltaV = g_sngVorg(nCellx, shtIndex) - g_sngIorg(shtIndex) * sngResistance / 1000 * sngRscale
-            sngDOD = Interp_DOD_frmOCVTable(sngDeltaV)
+            sngDOD = Interp_DOD_frmOCVTable(sngDeltaV, g_sngTemp(shtIndex))
             g_sngDODerr(shtIndex) = Abs(sngDOD - g_sngDODorg(shtIndex))
         Next
     End Sub
@@ -795,7 +796,7 @@ Public Class ComCls_ChemSelect
         ' is scored.
         sngRx = Cal_Resistance(g_sngDODorg(g_shtMaxDODerrIndex), g_sngTemp(g_shtMaxDODerrIndex))
         sngVx = g_sngVorg(nCellx, g_shtMaxDODerrIndex) - g_sngIorg(g_shtMaxDODerrIndex) * sngRx / 1000 * sngRscale
-        sngDODthresh = Interp_DOD_frmOCVTable(sngVx)
+        sngDODthresh = Interp_DOD_frmOCVTable(sngVx, g_sngTemp(g_shtMaxDODerrIndex))
 
         DODerr_LocalMax_Func = Abs(sngDODthresh - g_sngDODorg(g_shtMaxDODerrIndex))
 

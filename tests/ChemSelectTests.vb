@@ -99,6 +99,9 @@ Public Class ChemSelectTests
                 Assert.InRange(sngRa(i) / (CSng(strRa(i + 1)) * (1 + 0.05F * nCell)), 0.98F, 1.02F)
             Next
         Next
+        ' Fewer than 40 samples.
+        objChem.Read_CSVFile(Sample("log.csv"), CShort(20), 0.0F, 50.0F)
+        Assert.InRange(CSng(objChem.ReportQmax_ValidateRa(CByte(0), False)), 5950.0F, 6050.0F)
     End Sub
 
     <Fact>
