@@ -79,6 +79,7 @@ Public Class ComCls_ChemSelect
         If File.Exists(strFileName) Then
             objReader = New StreamReader(strFileName)
             strLine = objReader.ReadToEnd().Split(Environment.NewLine)
+            objReader.Close()
 
             nRowUbound = UBound(strLine)
             maxRow = nRowUbound
@@ -128,7 +129,6 @@ Public Class ComCls_ChemSelect
                     maxRow = maxRow - 1
                 End If
             Next ii
-            objReader.Close()
         Else
             MsgBox("File not found!")
             Exit Sub
