@@ -372,7 +372,9 @@ Public Class ComCls_ChemSelect
                 For j = 0 To 3
                     g_sngVocv2(j) = CSng(strarray(i, shtColV_Voltage + j))  'The VIT file is in 100 Ah unit already
                 Next
-                g_sngQTotal = g_sngQPass(shtIndex - 1)
+                ' Adds the charge from the last kept row to the last discharge row.
+                g_sngQTotal = -0.5 * (CSng(strarray(shtSecChgRow, shtColS_Time)) - CSng(strarray(shtNextRow2SaveData, shtColS_Time))) * _
+                            (CSng(strarray(shtSecChgRow, shtColI_Cur)) + CSng(strarray(shtNextRow2SaveData, shtColI_Cur))) / 1000 + g_sngQPass(shtIndex - 1)
             End If
         Next i
 

@@ -62,6 +62,8 @@ Public Class ChemSelectTests
     Public Sub Read_CSVFile_VoltageStepKeepsExtraSamples()
         Dim objChem As Object = LoadLog(0, 8)
         Assert.InRange(CInt(objChem.g_shtTotalPoint), 52, 61)
+        ' The last kept row is before the last discharge row; the charge in between still counts.
+        Assert.Equal(4000.0, CDbl(objChem.g_sngQTotal), 2)
     End Sub
 
     <Fact>
