@@ -142,7 +142,6 @@ Public Class ComCls_ChemSelect
         Dim sngRscale As Single
         Dim sngQmax As Single
         Dim Rescale_err As Boolean
-        Dim sngError As Single
 
         Rescale_err = False
         sngQmax = Cal_Qmax(nCellx)
@@ -199,25 +198,21 @@ Public Class ComCls_ChemSelect
     ''' names are ignored.
     ''' </summary>
     Public Sub Read_ChemData(ByVal sTableName As String, ByVal i As Short, ByVal shtData As Short)
-        Dim sngTemp As Short
-
-        sngTemp = shtData
-
         Select Case sTableName
             Case "OCVa"
-                g_sngOCVaTable(i) = sngTemp
+                g_sngOCVaTable(i) = shtData
             Case "OCVb"
-                g_sngOCVbTable(i) = sngTemp
+                g_sngOCVbTable(i) = shtData
             Case "R_b_hi"
-                g_sngRbhTable(i) = sngTemp
+                g_sngRbhTable(i) = shtData
             Case "R_b_lo"
-                g_sngRblTable(i) = sngTemp
+                g_sngRblTable(i) = shtData
             Case "R_a0"
-                g_sngRaTable(i) = sngTemp
+                g_sngRaTable(i) = shtData
             Case "R_a0_Single"
-                g_sngRaSingleTable(i) = sngTemp
+                g_sngRaSingleTable(i) = shtData
             Case "R_b_Single"
-                g_sngRbSingleTable(i) = sngTemp
+                g_sngRbSingleTable(i) = shtData
         End Select
     End Sub
 
@@ -261,8 +256,8 @@ Public Class ComCls_ChemSelect
         Dim shtIndex As Integer
         Dim shtStartRowUseVocv1 As Integer
         Dim shtNextRow2SaveData As Integer
-        Dim i, j, k As Integer
-        Dim sngQpass, sngCurrSum As Single
+        Dim i, j As Integer
+        Dim sngCurrSum As Single
         Dim sngDeltaTimeSec As Single
         Dim sngCurrV As Single
         Dim sngLastDeltaV As Single
@@ -811,13 +806,10 @@ Public Class ComCls_ChemSelect
                                    ByVal xGuess As Single, _
                                    ByVal nCellx As Byte) As Single
 
-        Dim thres_error As Single
-
         ' Brackets first with a coarser tolerance (tol * 10), narrowing xStart and xEnd by
         ' reference, then runs the full search inside that bracket.
         Minimize_local(xStart, xEnd, tol * 10, xGuess, nCellx)
-        thres_error = Golden(xStart, xEnd, tol, xmin, False, nCellx)
-        Minimization = thres_error
+        Minimization = Golden(xStart, xEnd, tol, xmin, False, nCellx)
 
     End Function
 
@@ -827,10 +819,8 @@ Public Class ComCls_ChemSelect
                                     ByVal xInitGuess As Single, _
                                     ByVal nCellx As Byte) As Single
 
-        Dim localmin As Single
         Dim err_p1, err_p2, err_p3 As Single
         Dim x1, x2, xmid As Single
-        Dim intv As Single
 
         err_p2 = 100
         err_p3 = 100
@@ -850,7 +840,7 @@ Public Class ComCls_ChemSelect
             err_p3 = err_p2
             err_p2 = err_p1
 
-            intv = Golden(xStart, xEnd, tol, xmid, True, nCellx)
+            Golden(xStart, xEnd, tol, xmid, True, nCellx)
 
             Cal_DODerr(xmid, nCellx)
             err_p1 = Find_MaxDODerr
