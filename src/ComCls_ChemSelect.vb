@@ -54,7 +54,7 @@ Public Class ComCls_ChemSelect
                             ByVal shtNumDataPoints As Short, _
                             ByVal sngSkipTimeSec As Single, _
                             ByVal sngDelta_mV As Single)
-        Dim shtIndex() As Short
+        Dim shtColIndex() As Short
         Dim shtStateCol As Short
         Dim i, maxRow As Integer
         Dim strCellValue(1, 1) As String
@@ -69,11 +69,11 @@ Public Class ComCls_ChemSelect
 
         ' Fixed column layout: time 1, current 2, cell voltages 3 to 6, temperature 7, state 9, so
         ' every data line needs at least 10 fields.
-        ReDim shtIndex(3)
-        shtIndex(0) = 1   'Time
-        shtIndex(1) = 2   'Current
-        shtIndex(2) = 3   'Voltage
-        shtIndex(3) = 7   'Temperature
+        ReDim shtColIndex(3)
+        shtColIndex(0) = 1   'Time
+        shtColIndex(1) = 2   'Current
+        shtColIndex(2) = 3   'Voltage
+        shtColIndex(3) = 7   'Temperature
         shtStateCol = 9
 
         If File.Exists(strFileName) Then
@@ -134,7 +134,7 @@ Public Class ComCls_ChemSelect
             Exit Sub
         End If
 
-        Extract_VIT_Data(strCellValue, maxRow, shtNumDataPoints, shtIndex, CheckStageChg, sngSkipTimeSec, sngDelta_mV)
+        Extract_VIT_Data(strCellValue, maxRow, shtNumDataPoints, shtColIndex, CheckStageChg, sngSkipTimeSec, sngDelta_mV)
 
     End Sub
 
@@ -169,16 +169,16 @@ Public Class ComCls_ChemSelect
 
     Public Function ReportQmax_ValidateRa(ByVal nCellx As Byte, ByVal bSingleRb As Boolean) As Single
         Dim sngQmax As Single
-        Dim updated_err As Boolean
+        Dim updated_ok As Boolean
 
         sngQmax = Cal_Qmax(nCellx)
 
         'Update Ra table based on current data
         Cal_DODorg(sngQmax, nCellx)
-        updated_err = Update_RaTable(nCellx, bSingleRb)
+        updated_ok = Update_RaTable(nCellx, bSingleRb)
 
         ' 0.0 means some updated Ra entry came out negative.
-        If updated_err = True Then
+        If updated_ok = True Then
             ReportQmax_ValidateRa = sngQmax
         Else
             ReportQmax_ValidateRa = 0.0
@@ -455,13 +455,13 @@ Public Class ComCls_ChemSelect
 
     ''' <summary>
     ''' Inverts Cal_Resistance per sample: ΔV / I * 1000, divided by the Rb temperature factor,
-    ''' leaves Ra referred to temperature 250. sngDeltaVa holds that resistance despite its name.
+    ''' leaves Ra referred to temperature 250.
     ''' </summary>
     Private Sub Cal_Rcomp(ByVal nCellx As Byte, ByVal bSingleRb As Boolean, ByRef sngRcomp() As Single)
         Dim shtIndex As Short
         Dim sngDeltaVb As Single
         Dim sngOCV As Single
-        Dim sngDeltaVa As Single
+        Dim sngResistance As Single
         Dim sngRbTable As Double
         Dim sngRb_temp_factor As Double
 
@@ -470,7 +470,7 @@ Public Class ComCls_ChemSelect
             ' calculate Ra after, it makes both delta V are the same
             sngOCV = Cal_InterpOCV(g_sngDODorg(shtIndex), g_sngTemp(shtIndex))
             sngDeltaVb = g_sngVorg(nCellx, shtIndex) - sngOCV
-            sngDeltaVa = sngDeltaVb / g_sngIorg(shtIndex) * 1000
+            sngResistance = sngDeltaVb / g_sngIorg(shtIndex) * 1000
 
             'Calculate Rb factor
             If bSingleRb = True Then
@@ -486,7 +486,7 @@ Public Class ComCls_ChemSelect
                 sngRb_temp_factor = Exp(sngRbTable / 65536 * (g_sngTemp(shtIndex) - 250))
             End If
 
-            sngRcomp(shtIndex) = CSng(sngDeltaVa / sngRb_temp_factor)
+            sngRcomp(shtIndex) = CSng(sngResistance / sngRb_temp_factor)
 
         Next
     End Sub
@@ -696,7 +696,7 @@ Public Class ComCls_ChemSelect
         Else
             intv = 200 / (9 * shtSection1Pts)
             shtIndex = CShort(Math.Floor((sngXx - shtSection1Pts * intv_section1) / intv))
-            ' k = 7 means sngXx reached 100 %, so the last entry is returned.
+            ' shtIndex = 7 means sngXx reached 100 %, so the last entry is returned.
             If shtIndex = CONST_Rab_SZ - 1 - shtSection1Pts Then
                 Interp_R_frmRTable = sngY_axes(CONST_Rab_SZ - 1)
                 Exit Function
@@ -722,7 +722,7 @@ Public Class ComCls_ChemSelect
 
         ' Index 6 (66.67 to 77.78 %) and every section-2 cell land in the Else. X2 is rebuilt on
         ' the section-2 grid and shtIndex ends at the lower table entry. Example: sngXx = 90 gives
-        ' k = 3, X1 = 87.30, X2 = 90.48, entries 10 and 11.
+        ' shtIndex = 3, X1 = 87.30, X2 = 90.48, entries 10 and 11.
         If shtIndex + 1 < shtSection1Pts Then
             X2 = (shtIndex + 1) * intv
         Else
@@ -745,15 +745,15 @@ Public Class ComCls_ChemSelect
     Private Sub Cal_DODerr(ByVal sngRscale As Single, ByVal nCellx As Byte)
         Dim shtIndex As Short
         Dim sngResistance As Single
-        Dim sngDeltaV As Single
+        Dim sngVx As Single
         Dim sngDOD As Single
 
         For shtIndex = 0 To g_shtTotalPoint - 1
             sngResistance = Cal_Resistance(g_sngDODorg(shtIndex), g_sngTemp(shtIndex))
             ' Scale s multiplies the modelled IR drop; removing it from the measured voltage
             ' estimates OCV, which is mapped back to DOD.
-            sngDeltaV = g_sngVorg(nCellx, shtIndex) - g_sngIorg(shtIndex) * sngResistance / 1000 * sngRscale
-            sngDOD = Interp_DOD_frmOCVTable(sngDeltaV, g_sngTemp(shtIndex))
+            sngVx = g_sngVorg(nCellx, shtIndex) - g_sngIorg(shtIndex) * sngResistance / 1000 * sngRscale
+            sngDOD = Interp_DOD_frmOCVTable(sngVx, g_sngTemp(shtIndex))
             g_sngDODerr(shtIndex) = Abs(sngDOD - g_sngDODorg(shtIndex))
         Next
     End Sub
@@ -787,15 +787,15 @@ Public Class ComCls_ChemSelect
     Private Function DODerr_LocalMax_Func(ByVal sngRscale As Single, ByVal nCellx As Byte) As Single
         Dim sngRx As Single
         Dim sngVx As Single
-        Dim sngDODthresh As Single
+        Dim sngDOD As Single
 
         ' Relies on g_shtMaxDODerrIndex from the last Find_MaxDODerr call, so only that one sample
         ' is scored.
         sngRx = Cal_Resistance(g_sngDODorg(g_shtMaxDODerrIndex), g_sngTemp(g_shtMaxDODerrIndex))
         sngVx = g_sngVorg(nCellx, g_shtMaxDODerrIndex) - g_sngIorg(g_shtMaxDODerrIndex) * sngRx / 1000 * sngRscale
-        sngDODthresh = Interp_DOD_frmOCVTable(sngVx, g_sngTemp(g_shtMaxDODerrIndex))
+        sngDOD = Interp_DOD_frmOCVTable(sngVx, g_sngTemp(g_shtMaxDODerrIndex))
 
-        DODerr_LocalMax_Func = Abs(sngDODthresh - g_sngDODorg(g_shtMaxDODerrIndex))
+        DODerr_LocalMax_Func = Abs(sngDOD - g_sngDODorg(g_shtMaxDODerrIndex))
 
     End Function
 
