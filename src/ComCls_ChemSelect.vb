@@ -287,7 +287,7 @@ Public Class ComCls_ChemSelect
 
             If (i = shtFirstChgRow - 1) Then
                 'Store the Vocv1 value at the first row of stage change that is from power off to power on
-                For j = 0 To 3
+                For j = 0 To CONST_MaxNumCell - 1
                     ' Row i + 1 is the last state-0 row, before state 1 begins; cell n is read
                     ' from column shtColV_Voltage + n.
                     g_sngVocv1(j) = CSng(strarray(i + 1, shtColV_Voltage + j))   'The VIT file is in 100 Ah unit already
@@ -340,7 +340,7 @@ Public Class ComCls_ChemSelect
                     sngCurrSum = -0.5 * (CSng(strarray(i, shtColS_Time)) - CSng(strarray(shtNextRow2SaveData, shtColS_Time))) * _
                                 (CSng(strarray(i, shtColI_Cur)) + CSng(strarray(shtNextRow2SaveData, shtColI_Cur))) / 1000 + sngCurrSum
                     g_sngQPass(shtIndex) = sngCurrSum
-                    For j = 0 To 3
+                    For j = 0 To CONST_MaxNumCell - 1
                         g_sngVorg(j, shtIndex) = CSng(strarray(i, shtColV_Voltage + j))   'The VIT file is in 100 Ah unit already
                     Next
                     ' CShort rounds the reference voltage to a whole number before the next
@@ -364,7 +364,7 @@ Public Class ComCls_ChemSelect
                     shtIndex = shtIndex + 1
                 End If
             ElseIf i = num_rows Then
-                For j = 0 To 3
+                For j = 0 To CONST_MaxNumCell - 1
                     g_sngVocv2(j) = CSng(strarray(i, shtColV_Voltage + j))  'The VIT file is in 100 Ah unit already
                 Next
                 ' Adds the charge from the last kept row to the last discharge row.
@@ -498,7 +498,7 @@ Public Class ComCls_ChemSelect
         If shtGridpt < 7 Then
             DOD_atRaTable = (1 / 9) * shtGridpt
         Else
-            DOD_atRaTable = 0.7777777777777778 + (((shtGridpt - 7) / 63) * 2)
+            DOD_atRaTable = 7 / 9 + (((shtGridpt - 7) / 63) * 2)
         End If
     End Function
 
@@ -509,11 +509,11 @@ Public Class ComCls_ChemSelect
         shtNumGridtoInterp = 1
 
         If bLowSide = True Then
-            DODfrmTable = DOD_atRaTable(CShort(shtGridpt + shtNumGridtoInterp)) * 100
+            DODfrmTable = DOD_atRaTable(shtGridpt + shtNumGridtoInterp) * 100
             ' Walk up to the first grid point at or above the first measured DOD.
             Do While (DODfrmTable < g_sngDODorg(0))
                 shtNumGridtoInterp = shtNumGridtoInterp + 1
-                DODfrmTable = DOD_atRaTable(CShort(shtGridpt + shtNumGridtoInterp)) * 100
+                DODfrmTable = DOD_atRaTable(shtGridpt + shtNumGridtoInterp) * 100
             Loop
             If bSingleRb = True Then
                 sngRa_from_Table = g_sngRaSingleTable(shtGridpt + shtNumGridtoInterp)
@@ -717,7 +717,7 @@ Public Class ComCls_ChemSelect
         Loop
         If bNextSection2 = True Then
             X2 = ((shtIndex + 1) * intv + (shtSection1Pts * intv))
-            shtIndex = CShort(shtIndex + shtSection1Pts)
+            shtIndex = shtIndex + shtSection1Pts
         End If
 
         ' Index 6 (66.67 to 77.78 %) and every section-2 cell land in the Else. X2 is rebuilt on
@@ -729,7 +729,7 @@ Public Class ComCls_ChemSelect
             shtIndex = CShort(shtIndex + 1 - shtSection1Pts)
             intv = 200 / (9 * shtSection1Pts)
             X2 = shtIndex * intv + shtSection1Pts * intv_section1
-            shtIndex = CShort(shtIndex + shtSection1Pts)
+            shtIndex = shtIndex + shtSection1Pts
             shtIndex = CShort(shtIndex - 1)
         End If
 
