@@ -475,16 +475,15 @@ Public Class ComCls_ChemSelect
             'Calculate Rb factor
             If bSingleRb = True Then
                 sngRbTable = Interp_R_frmRTable(g_sngRbSingleTable, g_sngDODorg(shtIndex))
-                sngRb_temp_factor = Exp(sngRbTable / 65536 * (g_sngTemp(shtIndex) - 250))
             Else
-                ' 250 selects the hi or lo Rb table; both branches subtract it in the exponent.
+                ' 250 selects the hi or lo Rb table and is subtracted in the exponent below.
                 If g_sngTemp(shtIndex) > 250 Then
                     sngRbTable = Interp_R_frmRTable(g_sngRbhTable, g_sngDODorg(shtIndex))
                 Else
                     sngRbTable = Interp_R_frmRTable(g_sngRblTable, g_sngDODorg(shtIndex))
                 End If
-                sngRb_temp_factor = Exp(sngRbTable / 65536 * (g_sngTemp(shtIndex) - 250))
             End If
+            sngRb_temp_factor = Exp(sngRbTable / 65536 * (g_sngTemp(shtIndex) - 250))
 
             sngRcomp(shtIndex) = CSng(sngResistance / sngRb_temp_factor)
 
